@@ -23,7 +23,7 @@ namespace FileLog
     public static void Log(string s)
     {
       FileIOPermissionAccess myAccess = FileIOPermissionAccess.Append;
-      FileIOPermission perm = new FileIOPermission(myAccess, @"c:\temp\errlog.txt");
+      FileIOPermission perm = new FileIOPermission(myAccess, Path.GetFullPath(@"c:\temp\errlog.txt"));
       // Demand walks the call stack and throws SecurityException if any caller lacks append access
       // to the log file.
       perm.Demand();
@@ -43,7 +43,7 @@ namespace FileLog
     public ErrorLogger1()
     {
       FileIOPermissionAccess myAccess = FileIOPermissionAccess.Append;
-      FileIOPermission perm = new FileIOPermission(myAccess, fname);
+      FileIOPermission perm = new FileIOPermission(myAccess, Path.GetFullPath(fname));
       perm.Demand();
       logStream = new FileStream(fname, FileMode.Append);
     }
@@ -62,7 +62,7 @@ namespace FileLog
   {
     public static void Log(string s)
     {
-      FileIOPermission perm = new FileIOPermission(FileIOPermissionAccess.Append,@"c:\temp\errlog.txt");
+      FileIOPermission perm = new FileIOPermission(FileIOPermissionAccess.Append,Path.GetFullPath(@"c:\temp\errlog.txt"));
       // Assert lets this frame vouch for append access, so callers up the stack are not checked
       // for it.
       perm.Assert();

@@ -64,6 +64,7 @@ Public Class login
                 Label1.Text = "Utilisateur inconnu."
                 Return
             End If
+            Session("hashpwd") = FormsAuthentication.HashPasswordForStoringInConfigFile(TextBox2.Text, "SHA1")
             FormsAuthentication.RedirectFromLoginPage(TextBox1.Text, True)
         Else
             Dim sb As New StringBuilder

@@ -155,7 +155,7 @@ byte[] Batch(byte[] message)
             }
         }
     }
-    WriteDone(writer, 0x10, 0xC1, rows.Count > 0 ? rows.Count : reader.RecordsAffected);
+    WriteDone(writer, 0x10, 0xC1, rows.Count);
     return tokens.ToArray();
 }
 

@@ -113,7 +113,7 @@ byte[] Batch(byte[] message)
     BinaryWriter writer = new BinaryWriter(tokens);
     if (reader.FieldCount > 0)
     {
-        // A column is bigint or float where its first value is SQLite's INTEGER or REAL, else nvarchar.
+        // A column is bigint where its first value is SQLite's INTEGER, else nvarchar.
         Type[] types = new Type[reader.FieldCount];
         writer.Write((byte)0x81);
         writer.Write((ushort)types.Length);
@@ -124,8 +124,6 @@ byte[] Batch(byte[] message)
             writer.Write((ushort)1);
             if (types[i] == typeof(long))
                 writer.Write([0x26, 8]);
-            else if (types[i] == typeof(double))
-                writer.Write([0x6D, 8]);
             else
                 writer.Write([0xE7, 0x40, 0x1F, 0x09, 0x04, 0xD0, 0x00, 0x34]);
             writer.Write((byte)reader.GetName(i).Length);
@@ -136,13 +134,11 @@ byte[] Batch(byte[] message)
             writer.Write((byte)0xD1);
             for (int i = 0; i < types.Length; i++)
             {
-                if (types[i] == typeof(long) || types[i] == typeof(double))
+                if (types[i] == typeof(long))
                 {
                     writer.Write((byte)(row[i] is DBNull ? 0 : 8));
                     if (row[i] is long integer)
                         writer.Write(integer);
-                    else if (row[i] is double real)
-                        writer.Write(real);
                 }
                 else if (row[i] is DBNull)
                     writer.Write((ushort)0xFFFF);

@@ -53,6 +53,8 @@ Public Class WebForm1
         DaClient.Dispose()
         DataGrid1.DataSource = myDataSet.Tables("Authors")
         DataGrid1.DataBind()
-        Label2.Text = Cnx_String
+        Dim Cnx_Shown As New SqlConnectionStringBuilder(Cnx_String)
+        Cnx_Shown.Remove("Password")
+        Label2.Text = Cnx_Shown.ConnectionString
     End Sub
 End Class

@@ -72,8 +72,7 @@ Public Class login
             sb.Append(Request.ServerVariables("QUERY_STRING"))
             sb.Append("&UserEmail=")
             sb.Append(Server.UrlEncode(TextBox1.Text))
-            sb.Append("&UserPassword=")
-            sb.Append(Server.UrlEncode(TextBox2.Text))
+            Session("UserPassword") = TextBox2.Text
             Response.Redirect(sb.ToString)
         End If
     End Sub

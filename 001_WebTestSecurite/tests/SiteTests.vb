@@ -84,6 +84,7 @@ Public Class SiteTests
             Assert.Contains("Welcome : newcomer<p>Authentifié : True", browser.SignIn("newcomer", "pw"))
             Assert.EndsWith("/WebForm1.aspx", browser.Url)
             Assert.Contains("<User>newcomer</User>", File.ReadAllText(users))
+            Assert.False(browser.Traced("UserPassword="))
         Finally
             File.WriteAllText(users, tracked)
         End Try
@@ -105,5 +106,6 @@ Public Class SiteTests
         Dim page As String = browser.Post("WebForm1.aspx", "Button2", "Authors")
         Assert.Contains("<td>Carson</td><td>Cheryl</td>", page)
         Assert.Contains("<span id=""Label2"">Data Source=127.0.0.1,1433;Initial Catalog=pubs;", page)
+        Assert.DoesNotContain("Password=", page)
     End Sub
 End Class

@@ -1,4 +1,5 @@
 using System.IO;
+using System.Runtime.CompilerServices;
 using System.Security.Permissions;
 
 namespace FileLog
@@ -80,6 +81,8 @@ namespace FileLog
 	    //  Declaration
 	    const string fname = @"c:\temp\errlog.txt";
 		
+		// One call at a time: requests logging together would otherwise share the file and fail.
+		[MethodImpl(MethodImplOptions.Synchronized)]
 		public static void Log(string s){
 	    	FileStream fs = new FileStream(fname, FileMode.Append);
 	    	StreamWriter msgBuf = new StreamWriter(fs);

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace FileLog.Tests
@@ -30,6 +31,9 @@ namespace FileLog.Tests
 			ErrorLogger2.Log("c;");
 			ErrorLogger3.Log("d;");
 			Assert.Equal("a;b;c;d;", ReadLog());
+			// The site's requests log through ErrorLogger3 at the same time.
+			Parallel.For(0, 1000, i => ErrorLogger3.Log("e"));
+			Assert.Equal("a;b;c;d;" + new string('e', 1000), ReadLog());
 		}
 
 		[Fact]

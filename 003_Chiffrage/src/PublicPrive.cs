@@ -19,22 +19,24 @@ namespace Chiffrage
 			bool resultat=true;
 			try
 			{
-				FileStream fin=new FileStream(inname,FileMode.Open,FileAccess.Read); 
-				FileStream fout = new FileStream(outname, FileMode.OpenOrCreate, FileAccess.Write); 
-				fout.SetLength(0); //truncate file 
-				TripleDESCryptoServiceProvider	mytripledes = new TripleDESCryptoServiceProvider();
-				CryptoStream encStream = new CryptoStream(fout,mytripledes.CreateEncryptor(Key,IV),CryptoStreamMode.Write); 
-				byte[] bin = new byte[100]; 
-				long rdlen = 0; 
-				long totlen = fin.Length; 
-				int len; 
-				while (rdlen < totlen) 
+				using (FileStream fin=new FileStream(inname,FileMode.Open,FileAccess.Read))
+				using (FileStream fout = new FileStream(outname, FileMode.OpenOrCreate, FileAccess.Write))
 				{
-					len=fin.Read(bin, 0, 100); 
-					encStream.Write(bin, 0, len); 
-					rdlen = rdlen + len; 
-				} 
-				encStream.Close(); 
+					fout.SetLength(0); //truncate file 
+					TripleDESCryptoServiceProvider	mytripledes = new TripleDESCryptoServiceProvider();
+					CryptoStream encStream = new CryptoStream(fout,mytripledes.CreateEncryptor(Key,IV),CryptoStreamMode.Write); 
+					byte[] bin = new byte[100]; 
+					long rdlen = 0; 
+					long totlen = fin.Length; 
+					int len; 
+					while (rdlen < totlen) 
+					{
+						len=fin.Read(bin, 0, 100); 
+						encStream.Write(bin, 0, len); 
+						rdlen = rdlen + len; 
+					} 
+					encStream.Close(); 
+				}
 			}
 			catch (Exception e)
 			{
@@ -48,22 +50,24 @@ namespace Chiffrage
 			bool resultat = true;
 			try
 			{
-				FileStream fin=new FileStream(inname,FileMode.Open,FileAccess.Read); 
-				FileStream fout = new FileStream(outname,FileMode.OpenOrCreate,FileAccess.Write); 
-				fout.SetLength(0); //truncate file 
-				byte[] bin = new byte[100]; 
-				long rdlen = 0; 
-				long totlen = fin.Length; 
-				int len; 
-				TripleDESCryptoServiceProvider mytripledes=new TripleDESCryptoServiceProvider();
-				CryptoStream encStream = new CryptoStream(fout,mytripledes.CreateDecryptor (Key,IV),CryptoStreamMode.Write); 
-				while (rdlen < totlen) 
+				using (FileStream fin=new FileStream(inname,FileMode.Open,FileAccess.Read))
+				using (FileStream fout = new FileStream(outname,FileMode.OpenOrCreate,FileAccess.Write))
 				{
-					len = fin.Read(bin, 0, 16);
-					encStream.Write(bin, 0, len); 
-					rdlen = rdlen + len; 
-				} 
-				encStream.Close();                
+					fout.SetLength(0); //truncate file 
+					byte[] bin = new byte[100]; 
+					long rdlen = 0; 
+					long totlen = fin.Length; 
+					int len; 
+					TripleDESCryptoServiceProvider mytripledes=new TripleDESCryptoServiceProvider();
+					CryptoStream encStream = new CryptoStream(fout,mytripledes.CreateDecryptor (Key,IV),CryptoStreamMode.Write); 
+					while (rdlen < totlen) 
+					{
+						len = fin.Read(bin, 0, 16);
+						encStream.Write(bin, 0, len); 
+						rdlen = rdlen + len; 
+					} 
+					encStream.Close();                
+				}
 			}
 			catch (Exception e)
 			{
@@ -114,6 +118,7 @@ namespace Chiffrage
 				fin.Close();
 				StreamReader xmldoc=new StreamReader(xmlkey); 
 				string s=xmldoc.ReadLine();
+				xmldoc.Close();
 				mytripledes.FromXmlString(s);
 				key=mytripledes.Decrypt(encrkey,false);
 				IV=mytripledes.Decrypt(encrIV,false);

@@ -39,13 +39,13 @@ namespace ChiffrageClient
 				{
 					if(args[0].ToUpper()=="/E")
 					{
-						p.ReadKey(ref bPub,ref bCLC,args[3]);
-						p.Encrypt(args[1],args[2],bPub,bCLC);
+						if(p.ReadKey(ref bPub,ref bCLC,args[3]))
+							p.Encrypt(args[1],args[2],bPub,bCLC);
 					}
 					if(args[0].ToUpper()=="/D")
 					{
-						p.ReadKey(ref bPub,ref bCLC,args[3]);
-						p.DeCrypt(args[1],args[2],bPub,bCLC);
+						if(p.ReadKey(ref bPub,ref bCLC,args[3]))
+							p.DeCrypt(args[1],args[2],bPub,bCLC);
 					}
 				}
 				else
@@ -54,14 +54,14 @@ namespace ChiffrageClient
 					{
 					if(args[0].ToUpper()=="/EK")
 					{
-						p.ReadKey(ref bPub,ref bCLC,args[1]);
-						// The asymmetric key file name is the output name plus ".xml".
-						p.CryptKey(bPub,bCLC,args[2],args[2]+".xml");
+						if(p.ReadKey(ref bPub,ref bCLC,args[1]))
+							// The asymmetric key file name is the output name plus ".xml".
+							p.CryptKey(bPub,bCLC,args[2],args[2]+".xml");
 					}
 					if(args[0].ToUpper()=="/DK")
 					{
-						p.DeCryptKey(ref bPub,ref bCLC,args[1],args[1]+".xml");
-						p.WriteKey(bPub,bCLC,args[2]);
+						if(p.DeCryptKey(ref bPub,ref bCLC,args[1],args[1]+".xml"))
+							p.WriteKey(bPub,bCLC,args[2]);
 					}
 					}
 					else

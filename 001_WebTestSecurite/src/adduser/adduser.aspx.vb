@@ -4,7 +4,7 @@ Public Class adduser
     ' Adds the user that login.aspx did not find to Users.xml, then signs them in as login.aspx does.
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim UserEmail As String = Request.QueryString("UserEmail")
-        Dim UserPassword As String = Request.QueryString("UserPassword")
+        Dim UserPassword As String = Session("UserPassword")
         Dim myDataSet As New DataSet()
         myDataSet.ReadXml(Server.MapPath("../Users.xml"))
         myDataSet.Tables(0).Rows.Add(UserEmail, UserPassword)

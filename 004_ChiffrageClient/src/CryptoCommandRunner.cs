@@ -10,8 +10,8 @@ namespace ChiffrageClient
 		{
 			// Both buffers are preallocated at 192 bytes and passed by ref, so ReadKey and
 			// DeCryptKey may fill or replace them before use.
-			byte[] bCLC=new byte[192];
-			byte[] bPub=new byte[192];
+			byte[] IV=new byte[192];
+			byte[] key=new byte[192];
 			PublicPrive p=new PublicPrive();
 			try
 			{
@@ -39,13 +39,13 @@ namespace ChiffrageClient
 				{
 					if(args[0].ToUpper()=="/E")
 					{
-						if(p.ReadKey(ref bPub,ref bCLC,args[3]))
-							p.Encrypt(args[1],args[2],bPub,bCLC);
+						if(p.ReadKey(ref key,ref IV,args[3]))
+							p.Encrypt(args[1],args[2],key,IV);
 					}
 					if(args[0].ToUpper()=="/D")
 					{
-						if(p.ReadKey(ref bPub,ref bCLC,args[3]))
-							p.DeCrypt(args[1],args[2],bPub,bCLC);
+						if(p.ReadKey(ref key,ref IV,args[3]))
+							p.DeCrypt(args[1],args[2],key,IV);
 					}
 				}
 				else
@@ -54,14 +54,14 @@ namespace ChiffrageClient
 					{
 					if(args[0].ToUpper()=="/EK")
 					{
-						if(p.ReadKey(ref bPub,ref bCLC,args[1]))
+						if(p.ReadKey(ref key,ref IV,args[1]))
 							// The asymmetric key file name is the output name plus ".xml".
-							p.CryptKey(bPub,bCLC,args[2],args[2]+".xml");
+							p.CryptKey(key,IV,args[2],args[2]+".xml");
 					}
 					if(args[0].ToUpper()=="/DK")
 					{
-						if(p.DeCryptKey(ref bPub,ref bCLC,args[1],args[1]+".xml"))
-							p.WriteKey(bPub,bCLC,args[2]);
+						if(p.DeCryptKey(ref key,ref IV,args[1],args[1]+".xml"))
+							p.WriteKey(key,IV,args[2]);
 					}
 					}
 					else

@@ -13,18 +13,6 @@ namespace ChiffrageClient
 			byte[] IV=new byte[192];
 			byte[] key=new byte[192];
 			PublicPrive p=new PublicPrive();
-			try
-			{
-				// Creating the provider and reading its key length has no effect on later steps;
-				// any exception here is swallowed.
-				System.Security.Cryptography.TripleDESCryptoServiceProvider t=new System.Security.Cryptography.TripleDESCryptoServiceProvider();
-				int i=t.Key.GetLength(0);
-				int j=t.Key.GetLength(0);
-			}
-			catch(Exception e)
-			{
-				
-			}
 			// Dispatch is by argument count first, then by switch, compared case-insensitively; an
 			// unknown switch with a valid count prints nothing.
 			if (args.Length==2)

@@ -82,12 +82,12 @@ namespace Chiffrage
 			try
 			{
 				byte[] encrkey,encrIV;
-				RSACryptoServiceProvider	mytripledes = new RSACryptoServiceProvider();
+				RSACryptoServiceProvider	myrsa = new RSACryptoServiceProvider();
 				StreamWriter xmldoc=new StreamWriter(xmlkey); 
-				xmldoc.WriteLine(mytripledes.ToXmlString(true)); 
+				xmldoc.WriteLine(myrsa.ToXmlString(true)); 
 				xmldoc.Close();
-				encrkey = mytripledes.Encrypt(Key,false);
-				encrIV = mytripledes.Encrypt(IV,false);
+				encrkey = myrsa.Encrypt(Key,false);
+				encrIV = myrsa.Encrypt(IV,false);
 				FileStream fout = new FileStream(outname, FileMode.OpenOrCreate, FileAccess.Write); 
 				fout.SetLength(0); //truncate file 
 				fout.Write(encrkey,0,encrkey.GetLength(0));
@@ -109,7 +109,7 @@ namespace Chiffrage
 			IV=null;
 			try
 			{
-				RSACryptoServiceProvider mytripledes=new RSACryptoServiceProvider(); 
+				RSACryptoServiceProvider myrsa=new RSACryptoServiceProvider(); 
 				byte[] encrkey = new byte[128];        
 				byte[] encrIV = new byte[128];        
 				FileStream fin = new FileStream(keyname, FileMode.Open, FileAccess.Read); 
@@ -119,9 +119,9 @@ namespace Chiffrage
 				StreamReader xmldoc=new StreamReader(xmlkey); 
 				string s=xmldoc.ReadLine();
 				xmldoc.Close();
-				mytripledes.FromXmlString(s);
-				key=mytripledes.Decrypt(encrkey,false);
-				IV=mytripledes.Decrypt(encrIV,false);
+				myrsa.FromXmlString(s);
+				key=myrsa.Decrypt(encrkey,false);
+				IV=myrsa.Decrypt(encrIV,false);
 			}
 			catch (Exception e)
 			{

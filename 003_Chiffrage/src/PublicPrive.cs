@@ -59,14 +59,14 @@ namespace Chiffrage
 					long totlen = fin.Length; 
 					int len; 
 					TripleDESCryptoServiceProvider mytripledes=new TripleDESCryptoServiceProvider();
-					CryptoStream encStream = new CryptoStream(fout,mytripledes.CreateDecryptor (Key,IV),CryptoStreamMode.Write); 
+					CryptoStream decStream = new CryptoStream(fout,mytripledes.CreateDecryptor (Key,IV),CryptoStreamMode.Write); 
 					while (rdlen < totlen) 
 					{
 						len = fin.Read(bin, 0, 16);
-						encStream.Write(bin, 0, len); 
+						decStream.Write(bin, 0, len); 
 						rdlen = rdlen + len; 
 					} 
-					encStream.Close();                
+					decStream.Close();                
 				}
 			}
 			catch (Exception e)
